@@ -1,0 +1,20 @@
+Imports System.Drawing
+
+Public Class PictureTests
+    <Fact>
+    Public Sub GetPictureDecodesA24BitPictureWithItsTopRowOnTop()
+        Dim blueRow As Byte() = {255, 0, 0, 255, 0, 0, 255, 0, 0, 255, 0, 0}, redRow As Byte() = {0, 0, 255, 0, 0, 255, 0, 0, 255, 0, 0, 255}
+        Dim picture As Bitmap = New OzSpi("spi").GetPicture(WriteBmp("rows.bmp", 4, 24, {blueRow, redRow}))
+        Assert.Equal(New Size(4, 2), picture.Size)
+        Assert.Equal(Color.Red.ToArgb(), picture.GetPixel(3, 0).ToArgb())
+        Assert.Equal(Color.Blue.ToArgb(), picture.GetPixel(0, 1).ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub GetPictureGivesAn8BitPictureItsPaletteColours()
+        Dim file As String = WriteBmp("palette.bmp", 4, 8, {New Byte() {2, 0, 1, 0}}, {0, 0, 0, 0, 255, 0, 0, 0, 0, 128, 255, 0})
+        Dim picture As Bitmap = New OzSpi("spi").GetPicture(file)
+        Assert.Equal({Color.FromArgb(255, 128, 0), Color.Black, Color.Blue, Color.Black}.Select(Function(c) c.ToArgb()),
+                     Enumerable.Range(0, 4).Select(Function(x) picture.GetPixel(x, 0).ToArgb()))
+    End Sub
+End Class
