@@ -224,24 +224,16 @@ Public Class OzSpi
                 Dim BMPInfo As BITMAPINFO = CType(Marshal.PtrToStructure(Marshal.ReadIntPtr(BitmapInfoStructure), GetType(BITMAPINFO)), BITMAPINFO)
                 If PInfo.colorDepth = 32 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format32bppArgb)
-                    ' Example: a 100 x 50 picture at 32 bits gives 100 * 50 * 4 = 20000 bytes.
-                    bitmapSize = PInfo.width * PInfo.height * 4
                 ElseIf PInfo.colorDepth = 24 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format24bppRgb)
-                    bitmapSize = PInfo.width * PInfo.height * 3
                 ElseIf PInfo.colorDepth = 16 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format16bppRgb565)
-                    bitmapSize = PInfo.width * PInfo.height * 2
                 ElseIf PInfo.colorDepth = 8 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format8bppIndexed)
-                    bitmapSize = PInfo.width * PInfo.height
                 ElseIf PInfo.colorDepth = 4 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format4bppIndexed)
-                    ' Two pixels per byte; for 5 x 3 pixels, 15 \ 2 = 7 bytes.
-                    bitmapSize = (PInfo.width * PInfo.height) \ 2
                 Else
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format1bppIndexed)
-                    bitmapSize = (PInfo.width * PInfo.height) \ 8
                 End If
                 Dim Pal As Imaging.ColorPalette = _BMP.Palette
                 ' Only the indexed formats (8, 4 and 1 bit) have entries, at most 256, which is as
@@ -253,6 +245,8 @@ Public Class OzSpi
                     _BMP.Palette = Pal
                 End If
                 Dim m_bmdt As System.Drawing.Imaging.BitmapData = _BMP.LockBits(New Rectangle(Nothing, _BMP.Size), Imaging.ImageLockMode.ReadWrite, _BMP.PixelFormat)
+                ' Whole rows: a DIB's rows, like the Bitmap's (Stride), are padded to a multiple of 4 bytes.
+                bitmapSize = m_bmdt.Stride * PInfo.height
                 Dim bitmapBytes(bitmapSize - 1) As Byte
                 Marshal.Copy(Marshal.ReadIntPtr(BitmapStructure), bitmapBytes, Nothing, bitmapBytes.Length)
                 Marshal.Copy(bitmapBytes, Nothing, m_bmdt.Scan0, bitmapBytes.Length)

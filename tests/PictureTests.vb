@@ -17,4 +17,11 @@ Public Class PictureTests
         Assert.Equal({Color.FromArgb(255, 128, 0), Color.Black, Color.Blue, Color.Black}.Select(Function(c) c.ToArgb()),
                      Enumerable.Range(0, 4).Select(Function(x) picture.GetPixel(x, 0).ToArgb()))
     End Sub
+
+    <Fact>
+    Public Sub GetPictureDecodesEveryPixelOfRowsThatAreNotAMultipleOf4Bytes()
+        Dim redRow As Byte() = {0, 0, 255, 0, 0, 255, 0, 0, 255, 0, 0, 255, 0, 0, 255}
+        Dim picture As Bitmap = New OzSpi("spi").GetPicture(WriteBmp("padded.bmp", 5, 24, {redRow, redRow}))
+        Assert.All((From y In {0, 1} From x In Enumerable.Range(0, 5) Select picture.GetPixel(x, y).ToArgb()), Sub(c) Assert.Equal(Color.Red.ToArgb(), c))
+    End Sub
 End Class
