@@ -1,8 +1,10 @@
 Public Class LogTests
     <Fact>
-    Public Sub LogOutWritesTheExceptionToErrLogInCodePage932()
-        Dim log As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Err.log")
-        Call New OzSpi("no such folder")._LogOut(New Exception("読めない画像"))
-        Assert.Contains("System.Exception: 読めない画像", Text.Encoding.GetEncoding(932).GetString(File.ReadAllBytes(log)))
+    Public Sub LogOutReplacesErrLogWithTheExceptionInCodePage932()
+        Dim spi As New OzSpi("no such folder")
+        spi._LogOut(New Exception("first error"))
+        spi._LogOut(New Exception("読めない画像"))
+        Assert.Contains("System.Exception: 読めない画像", ReadErrLog())
+        Assert.DoesNotContain("first error", ReadErrLog())
     End Sub
 End Class

@@ -24,4 +24,14 @@ Public Class PictureTests
         Dim picture As Bitmap = New OzSpi("spi").GetPicture(WriteBmp("padded.bmp", 5, 24, {redRow, redRow}))
         Assert.All((From y In {0, 1} From x In Enumerable.Range(0, 5) Select picture.GetPixel(x, y).ToArgb()), Sub(c) Assert.Equal(Color.Red.ToArgb(), c))
     End Sub
+
+    <Fact>
+    Public Sub GetPictureGivesNothingForAnExtensionNoPlugInReadsOrAFileThatIsNotABitmap()
+        Dim spi As New OzSpi("spi")
+        Assert.Null(spi.GetPicture(WriteBmp("bitmap.gif", 1, 24, {New Byte(2) {}})))
+        File.WriteAllText(InFolder("text.bmp"), "not a picture")
+        File.Delete(InFolder("Err.log"))
+        Assert.Null(spi.GetPicture(InFolder("text.bmp")))
+        Assert.Contains("get picture failed.", ReadErrLog())
+    End Sub
 End Class

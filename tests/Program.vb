@@ -1,3 +1,6 @@
+' The tests share Err.log, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The test program's start, in place of the one xunit generates: after the run, xunit's check for
 ''' threads left running starts the process's first timer while Mono shuts down, and Mono aborts.

@@ -1,14 +1,22 @@
 ''' <summary>
-''' Writes the BMP files that the tests decode, in the test program's folder.
+''' Writes the files that the tests decode, and reads Err.log, in the test program's folder.
 ''' </summary>
-Module Pictures
+Module TestFiles
+    Function ReadErrLog() As String
+        Return Text.Encoding.GetEncoding(932).GetString(File.ReadAllBytes(InFolder("Err.log")))
+    End Function
+
+    Function InFolder(name As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
+    End Function
+
     ''' <summary>
     ''' Rows are given bottom row first, as a BMP file holds them, and padded here to 4 bytes.
     ''' </summary>
     Function WriteBmp(name As String, width As Integer, bitCount As Integer, rows As Byte()(), Optional palette As Byte() = Nothing) As String
         If palette Is Nothing Then palette = {}
         Dim stride As Integer = ((width * bitCount + 31) \ 32) * 4
-        Dim file As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
+        Dim file As String = InFolder(name)
         Using writer As New BinaryWriter(IO.File.Create(file))
             writer.Write(New Byte() {AscW("B"c), AscW("M"c)})
             writer.Write(54 + palette.Length + stride * rows.Length)
