@@ -99,9 +99,12 @@ Public Class OzSpi
                 ' Each plug-in is unloaded after it is queried. GetPicture loads the matching one
                 ' again when it is needed.
                 FreeLibrary(_hSpi)
+                _hSpi = IntPtr.Zero
             Next
         Catch ex As Exception
             _LogOut(ex)
+        Finally
+            Marshal.FreeHGlobal(lpPluginInfo)
         End Try
     End Sub
 
@@ -155,9 +158,10 @@ Public Class OzSpi
                 Case Else : Return ""
             End Select
             Pi = Marshal.PtrToStringAnsi(lpPluginInfo)
-            Marshal.FreeHGlobal(lpPluginInfo)
         Catch ex As Exception
             _LogOut(ex)
+        Finally
+            Marshal.FreeHGlobal(lpPluginInfo)
         End Try
         Return Pi
     End Function
@@ -223,11 +227,11 @@ Public Class OzSpi
                 ' header and the pixel data themselves.
                 Dim BMPInfo As BITMAPINFO = CType(Marshal.PtrToStructure(Marshal.ReadIntPtr(BitmapInfoStructure), GetType(BITMAPINFO)), BITMAPINFO)
                 If PInfo.colorDepth = 32 Then
-                    _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format32bppArgb)
+                    _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format32bppRgb)
                 ElseIf PInfo.colorDepth = 24 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format24bppRgb)
                 ElseIf PInfo.colorDepth = 16 Then
-                    _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format16bppRgb565)
+                    _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format16bppRgb555)
                 ElseIf PInfo.colorDepth = 8 Then
                     _BMP = New Bitmap(PInfo.width, PInfo.height, Imaging.PixelFormat.Format8bppIndexed)
                 ElseIf PInfo.colorDepth = 4 Then
@@ -254,16 +258,18 @@ Public Class OzSpi
                 ' Positive-height DIB data runs bottom row first, but it is copied from Scan0
                 ' downward, so the finished bitmap is flipped vertically.
                 _BMP.RotateFlip(RotateFlipType.RotateNoneFlipY)
-                FreeLibrary(_hSpi)
                 Return _BMP
             End If
         Catch ex As Exception
             _LogOut(ex)
         Finally
-            ' Runs on success and on failure alike, freeing the buffers the plug-in handed back.
+            ' Runs on success and on failure alike, freeing the buffers the plug-in handed back,
+            ' then the plug-in itself.
             Marshal.FreeHGlobal(PInfo.hInfo)
             Marshal.FreeHGlobal(BitmapStructure)
             Marshal.FreeHGlobal(BitmapInfoStructure)
+            FreeLibrary(_hSpi)
+            _hSpi = IntPtr.Zero
         End Try
         Return Nothing
     End Function

@@ -11,6 +11,12 @@ Public Class PictureTests
     End Sub
 
     <Fact>
+    Public Sub GetPictureShowsA32BitPictureWhoseFourthBytesAreZero()
+        Dim picture As Bitmap = New OzSpi("spi").GetPicture(WriteBmp("opaque.bmp", 1, 32, {New Byte() {0, 0, 255, 0}}))
+        Assert.Equal(Color.Red.ToArgb(), picture.GetPixel(0, 0).ToArgb())
+    End Sub
+
+    <Fact>
     Public Sub GetPictureGivesAn8BitPictureItsPaletteColours()
         Dim file As String = WriteBmp("palette.bmp", 4, 8, {New Byte() {2, 0, 1, 0}}, {0, 0, 0, 0, 255, 0, 0, 0, 0, 128, 255, 0})
         Dim picture As Bitmap = New OzSpi("spi").GetPicture(file)
