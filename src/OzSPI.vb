@@ -150,11 +150,9 @@ Public Class OzSpi
         Try
             Select Case [_Info]
                 Case GetInfomation.ApiVersion
-                    ' Info number 0 asks for the API version and 2 for the extension list, the
-                    ' same as the GetInfomation values.
-                    _GetPluginInfo.Invoke(0, lpPluginInfo, bufferSize)
+                    _GetPluginInfo.Invoke(GetInfomation.ApiVersion, lpPluginInfo, bufferSize)
                 Case GetInfomation.CorrespondingType
-                    _GetPluginInfo.Invoke(2, lpPluginInfo, bufferSize)
+                    _GetPluginInfo.Invoke(GetInfomation.CorrespondingType, lpPluginInfo, bufferSize)
                 Case Else : Return ""
             End Select
             Pi = Marshal.PtrToStringAnsi(lpPluginInfo)
