@@ -61,7 +61,6 @@ Public Class OzSpi
     End Sub
 
     Private Sub GetCorrespondingType()
-        Dim lpPluginInfo As IntPtr = Marshal.AllocHGlobal(bufferSize)
         Try
             ' The list starts as one empty entry and _CTCount as -1, so the first type found
             ' overwrites index 0. With no types, the list stays {""}.
@@ -103,8 +102,6 @@ Public Class OzSpi
             Next
         Catch ex As Exception
             _LogOut(ex)
-        Finally
-            Marshal.FreeHGlobal(lpPluginInfo)
         End Try
     End Sub
 
