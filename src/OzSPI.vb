@@ -141,11 +141,11 @@ Public Class OzSpi
         NotFound
     End Enum
 
-    Private Function GetPluginInfo([_Info] As GetInfomation) As String
+    Private Function GetPluginInfo(_Info As GetInfomation) As String
         Dim lpPluginInfo As IntPtr = Marshal.AllocHGlobal(bufferSize)
         Dim Pi As String = ""
         Try
-            Select Case [_Info]
+            Select Case _Info
                 Case GetInfomation.ApiVersion
                     _GetPluginInfo.Invoke(GetInfomation.ApiVersion, lpPluginInfo, bufferSize)
                 Case GetInfomation.CorrespondingType
@@ -282,8 +282,8 @@ Public Class OzSpi
     End Sub
 
     Private Delegate Function _DlgSpiGetPluginInfo(infono As Integer, buf As IntPtr, buflen As Integer) As Integer
-    Private Delegate Function _DlgSpiIsSupported(<MarshalAs(UnmanagedType.LPStr)> filename As [String], dw As IntPtr) As Integer
+    Private Delegate Function _DlgSpiIsSupported(<MarshalAs(UnmanagedType.LPStr)> filename As String, dw As IntPtr) As Integer
 
-    Private Delegate Function _DlgSpiGetPictureInfo(<MarshalAs(UnmanagedType.LPStr)> buf As [String], len As Integer, flag As UInt32, ByRef lpInfo As PictureInfo) As Integer
-    Private Delegate Function _DlgSpiGetPicture(<MarshalAs(UnmanagedType.LPStr)> buf As [String], len As Integer, flag As UInt32, ByRef pHBInfo As IntPtr, ByRef pHBm As IntPtr, lpPrgressCallback As IntPtr, lData As Integer) As Integer
+    Private Delegate Function _DlgSpiGetPictureInfo(<MarshalAs(UnmanagedType.LPStr)> buf As String, len As Integer, flag As UInt32, ByRef lpInfo As PictureInfo) As Integer
+    Private Delegate Function _DlgSpiGetPicture(<MarshalAs(UnmanagedType.LPStr)> buf As String, len As Integer, flag As UInt32, ByRef pHBInfo As IntPtr, ByRef pHBm As IntPtr, lpPrgressCallback As IntPtr, lData As Integer) As Integer
 End Class
