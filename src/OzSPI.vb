@@ -243,12 +243,12 @@ Public Class OzSpi
                     Next
                     _BMP.Palette = Pal
                 End If
-                Dim m_bmdt As System.Drawing.Imaging.BitmapData = _BMP.LockBits(New Rectangle(Nothing, _BMP.Size), Imaging.ImageLockMode.ReadWrite, _BMP.PixelFormat)
+                Dim m_bmdt As System.Drawing.Imaging.BitmapData = _BMP.LockBits(New Rectangle(Point.Empty, _BMP.Size), Imaging.ImageLockMode.ReadWrite, _BMP.PixelFormat)
                 ' Whole rows: a DIB's rows, like the Bitmap's (Stride), are padded to a multiple of 4 bytes.
                 bitmapSize = m_bmdt.Stride * PInfo.height
                 Dim bitmapBytes(bitmapSize - 1) As Byte
-                Marshal.Copy(Marshal.ReadIntPtr(BitmapStructure), bitmapBytes, Nothing, bitmapBytes.Length)
-                Marshal.Copy(bitmapBytes, Nothing, m_bmdt.Scan0, bitmapBytes.Length)
+                Marshal.Copy(Marshal.ReadIntPtr(BitmapStructure), bitmapBytes, 0, bitmapBytes.Length)
+                Marshal.Copy(bitmapBytes, 0, m_bmdt.Scan0, bitmapBytes.Length)
                 _BMP.UnlockBits(m_bmdt)
                 ' Positive-height DIB data runs bottom row first, but it is copied from Scan0
                 ' downward, so the finished bitmap is flipped vertically.
